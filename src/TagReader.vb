@@ -14,6 +14,10 @@ Public Class TagReader
     Public secmagic As Long
     Public reflexiveamount As Long
 
+    ' Chr needs the ANSI code pages (1252) for name bytes of 0x80 and above.
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
 
     Private Function HexToDec(ByVal HexStr As String) As Double
         HexToDec = Val("&H" & HexStr) 'This line did it

@@ -44,7 +44,7 @@ Public Class TagReaderTests
         Return reader
     End Function
 
-    Private Shared ReadOnly Names() As Byte = Text.Encoding.Latin1.GetBytes("ui\a" & Chr(0) & "cafe" & Chr(0) & "menu" & Chr(0))
+    Private Shared ReadOnly Names() As Byte = Text.Encoding.Latin1.GetBytes("ui\a" & Chr(0) & "caf" & ChrW(&HE9) & Chr(0) & "menu" & Chr(0))
 
     <Fact>
     Public Sub ReadsEveryTagOfTheIndex()
@@ -59,7 +59,7 @@ Public Class TagReaderTests
         Assert.Equal({CDbl(&HE174000A), &HE175000B, &HE176000C}, reader.TagID.Take(3))
         Assert.Equal({976.0, 3547.0, 3563.0}, reader.TagOffset.Take(3))
         Assert.Equal({2571.0, 16.0, 10.0}, reader.TagMetaSize.Take(3))
-        Assert.Equal({"ui\a" & Chr(0), "cafe" & Chr(0), "menu" & Chr(0)}, reader.tagnames.Take(3))
+        Assert.Equal({"ui\a" & Chr(0), "caf" & ChrW(&HE9) & Chr(0), "menu" & Chr(0)}, reader.tagnames.Take(3))
     End Sub
 
     <Fact>
