@@ -60,6 +60,7 @@ Public Class TagReader
         ReDim bytearray(FileLen(path) - 1)
         ByteReader.BaseStream.Seek(0, SeekOrigin.Begin)
         bytearray = ByteReader.ReadBytes(FileLen(path))
+        ByteReader.Close()
     End Sub
 
     ''' <summary>
@@ -83,16 +84,16 @@ Public Class TagReader
             y = y + 1
         Next
         trim = 0
-        Dim FileWriter As BinaryWriter = New BinaryWriter(New FileStream(path, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite))
-        FileWriter.BaseStream.Seek(0, SeekOrigin.Begin)
-        FileWriter.Write(start)
-        For trim = 0 To amount - 2
-            FileWriter.Write(addme)
-        Next
-        FileWriter.Write(fin)
-        FileWriter.BaseStream.Close()
+        Using FileWriter As BinaryWriter = New BinaryWriter(New FileStream(path, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite))
+            FileWriter.BaseStream.Seek(0, SeekOrigin.Begin)
+            FileWriter.Write(start)
+            For trim = 0 To amount - 1
+                FileWriter.Write(addme)
+            Next
+            FileWriter.Write(fin)
+            FileWriter.BaseStream.Close()
 
-        FileWriter.Close()
+        End Using
     End Sub
 
     Public Sub loadtags(ByVal path As String)
