@@ -91,8 +91,6 @@ Public Class TagReader
                 FileWriter.Write(addme)
             Next
             FileWriter.Write(fin)
-            FileWriter.BaseStream.Close()
-
         End Using
     End Sub
 
