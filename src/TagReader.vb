@@ -96,13 +96,13 @@ Public Class TagReader
 
     Public Sub loadtags(ByVal path As String)
         If path = "" Then Exit Sub
-        Dim moving, index_count As Long
-        Dim abro As Double
+        Dim moving, entryoff As Long
+        Dim namepos As Double
         moving = 0
-        abro = 0
+        namepos = 0
         Dim ending As String = sHexDecode("00")
         Dim metaoff As Long = Load4Hex(16)
-        Dim tagindex As Long = Load4Hex(708) '0x2C4
+        Dim tagnamesoff As Long = Load4Hex(708) '0x2C4
         Dim firsttagoff As Object = Load4Hex(16) + 32 'real_off
         Dim magic As Object = Load4Hex(metaoff) - firsttagoff
         Dim meta_offset As Object = Load4Hex(20) + metaoff
@@ -125,27 +125,27 @@ Public Class TagReader
         ReDim TagOffset(realtagcount + 1)
         ReDim TagMetaSize(realtagcount + 1)
         ReDim tagnames(realtagcount + 1)
-        For index_count = RealTagOff To endtagoFf - 1 Step 16
+        For entryoff = RealTagOff To endtagoFf - 1 Step 16
             ' This only has to differ from ending so that the loop body runs at least once.
             Dim str As String = "dont skip the fucking do until"
             ' The four class bytes come out as characters in reverse file order.
-            Dim tagt As Object = sHexDecode(Hex(Load4Hex(index_count + 0)))
+            Dim tagt As Object = sHexDecode(Hex(Load4Hex(entryoff + 0)))
             ' Subtracting tagmagic turns the stored meta address into an offset in this file.
-            Dim offvall As Object = Load4Hex(index_count + 8) - tagmagic
-            Dim metasi As Object = Load4Hex(index_count + 12)
-            Dim id As Object = Load4Hex(index_count + 4)
+            Dim offvall As Object = Load4Hex(entryoff + 8) - tagmagic
+            Dim metasi As Object = Load4Hex(entryoff + 12)
+            Dim id As Object = Load4Hex(entryoff + 4)
             Dim names As String = ""
             ' Tag names sit back to back, each ended by a zero byte. The zero is kept at the end
             ' of every stored name.
             While str <> ending
-                If tagindex + abro >= bytearray.Length Then
+                If tagnamesoff + namepos >= bytearray.Length Then
                     Throw New InvalidDataException("Tag name extends past the end of the map file.")
                 End If
-                str = load1string(tagindex + abro)
+                str = load1string(tagnamesoff + namepos)
                 names = names & str
-                ' abro is never reset, so each tag's name is read from just after the previous
+                ' namepos is never reset, so each tag's name is read from just after the previous
                 ' name's terminator.
-                abro = abro + 1
+                namepos = namepos + 1
             End While
             TagTag(moving) = tagt
             TagID(moving) = id
