@@ -103,7 +103,7 @@ Public Class TagReader
         Dim ending As String = sHexDecode("00")
         Dim metaoff As Long = Load4Hex(16)
         Dim tagnamesoff As Long = Load4Hex(708) '0x2C4
-        Dim firsttagoff As Object = Load4Hex(16) + 32 'real_off
+        Dim firsttagoff As Object = metaoff + 32 'real_off
         Dim magic As Object = Load4Hex(metaoff) - firsttagoff
         Dim meta_offset As Object = Load4Hex(20) + metaoff
         Dim indexoff As Object = Load4Hex(metaoff + 8) - magic
